@@ -84,6 +84,8 @@ namespace PostInstaller
                 foreach (bool maya in mayaInstalled)
                 {
                     Console.WriteLine(maya.ToString());
+                    try
+                    {
                     if (maya){
                         string envLocation = Environment.GetFolderPath(Environment.SpecialFolder.Personal) + @"\maya\" + mayaFolderName[c] + @"\Maya.env";
                         
@@ -113,8 +115,8 @@ namespace PostInstaller
                         if (!File.Exists(envLocation))
                         {
                             // CreateText needs the version folder to exist already. If it is
-                            // missing, the exception leaves the loop through the outer catch and
-                            // no later versions are handled.
+                            // missing, the exception is reported and the later versions are
+                            // still handled.
                             using (StreamWriter CreateFile = File.CreateText(envLocation))
                             {
                                 CreateFile.WriteLine("PYTHONPATH = "+pyLocation);
@@ -129,13 +131,22 @@ namespace PostInstaller
                         }
                     }
                     }
+                    }
+                    catch (Exception e)
+                    {
+                        Console.Error.WriteLine(e.Message);
+                        Environment.ExitCode = 1;
+                    }
                     
                         // This runs for every slot, including uninstalled ones, so that c stays
                         // equal to the slot index.
                         c++;
                 }   
             }
-            catch{
+            catch (Exception e)
+            {
+                Console.Error.WriteLine(e.Message);
+                Environment.ExitCode = 1;
             }
         }
     }

@@ -11,6 +11,7 @@ namespace PostInstaller.Tests
         private readonly string root = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
         private string Home => Path.Combine(root, "home");
         private string Env(string version) => Path.Combine(Home, "maya", version, "Maya.env");
+        private int exitCode;
 
         public ProgramTests()
         {
@@ -41,6 +42,7 @@ namespace PostInstaller.Tests
             {
                 string output = process.StandardOutput.ReadToEnd();
                 process.WaitForExit();
+                exitCode = process.ExitCode;
                 return output;
             }
         }
@@ -68,6 +70,17 @@ namespace PostInstaller.Tests
 
             Assert.Equal(first, File.ReadAllText(Env("2016")));
             Assert.Single(File.ReadAllLines(Env("2017")));
+        }
+
+        [Fact]
+        public void AMissingVersionFolderIsReportedAndLaterVersionsAreStillDone()
+        {
+            Directory.Delete(Path.GetDirectoryName(Env("2017")));
+
+            Run();
+
+            Assert.NotEqual(0, exitCode);
+            Assert.Equal(3, File.ReadAllLines(Env("2016")).Length);
         }
     }
 }
