@@ -4,7 +4,7 @@
 Imports System.Configuration.Install
 Imports PostInstaller
 
-Module SetupHost
+Public Module SetupHost
     Sub Main(ByVal args As String())
         Dim installer As New Installer1()
         installer.Context = New InstallContext()

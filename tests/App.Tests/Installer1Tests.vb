@@ -1,9 +1,7 @@
-Imports System.Configuration.Install
 Imports System.IO
-Imports PostInstaller
 Imports Xunit
 
-' Installer1 as the setup calls it, with ApplicationData pointed at a temporary folder.
+' Installer1 as the setup calls it (through examples/SetupHost), with ApplicationData pointed at a temporary folder.
 Public Class Installer1Tests
     Implements IDisposable
 
@@ -21,12 +19,7 @@ Public Class Installer1Tests
     End Sub
 
     Private Sub RunSetup(ByVal folder As String)
-        Dim installer As New Installer1()
-        installer.Context = New InstallContext()
-        installer.Context.Parameters("name") = folder
-        Dim state As New Hashtable()
-        installer.Install(state)
-        installer.Commit(state)
+        SetupHost.Main({folder})
     End Sub
 
     Private Function Inbox() As String()
