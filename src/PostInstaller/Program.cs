@@ -68,9 +68,9 @@ namespace PostInstaller
                     {
                         if (key64 != null)
                         {
-                            // The offset of 6 equals subKeys.Length. Adding a version means
-                            // growing both arrays and this offset together.
-                            mayaInstalled[c + 6] = true;
+                            // The 64-bit view's slots follow the 32-bit view's. Adding a version
+                            // means growing both arrays together.
+                            mayaInstalled[c + subKeys.Length] = true;
                             Console.WriteLine(key64.GetValue("MAYA_INSTALL_LOCATION"));
                             mayaLocation.Add((string)key64.GetValue("MAYA_INSTALL_LOCATION"));
                         }
