@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
-using System.Data;
 using System.IO;
-using System.Runtime.CompilerServices;
 using Microsoft.Win32;
 
 
