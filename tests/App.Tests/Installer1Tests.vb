@@ -18,10 +18,6 @@ Public Class Installer1Tests
         Directory.Delete(root, True)
     End Sub
 
-    Private Sub RunSetup(ByVal folder As String)
-        SetupHost.Main({folder})
-    End Sub
-
     Private Function Inbox() As String()
         Return Directory.GetFiles(Path.Combine(folders, "Inbox")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(n) n).ToArray()
     End Function
@@ -35,7 +31,7 @@ Public Class Installer1Tests
         Directory.CreateDirectory(Path.Combine(folders, "Inbox"))
         File.WriteAllText(Path.Combine(folders, "Inbox", "one.apl"), "old")
 
-        RunSetup(install)
+        SetupHost.Main({install})
 
         Assert.Equal({"one.apl", "two.apl"}, Inbox())
         Assert.Equal("new", File.ReadAllText(Path.Combine(folders, "Inbox", "one.apl")))
@@ -46,14 +42,14 @@ Public Class Installer1Tests
         File.WriteAllText(Path.Combine(install, "notes.txt"), "notes")
         File.WriteAllText(Path.Combine(install, "Data Files", "three.apl"), "three")
 
-        RunSetup(install)
+        SetupHost.Main({install})
 
         Assert.Equal({"three.apl"}, Inbox())
     End Sub
 
     <Fact>
     Public Sub CommitMakesTheFoldersAndCopiesNothingForAMissingFolder()
-        RunSetup(Path.Combine(root, "missing"))
+        SetupHost.Main({Path.Combine(root, "missing")})
 
         Assert.True(Directory.Exists(Path.Combine(folders, "Processed")))
         Assert.True(Directory.Exists(Path.Combine(folders, "Failed")))
